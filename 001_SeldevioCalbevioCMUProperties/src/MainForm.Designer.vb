@@ -115,7 +115,7 @@ Partial Class MainForm
         Me.HWchip2Value.Name = "HWchip2Value"
         Me.HWchip2Value.Size = New System.Drawing.Size(64, 13)
         Me.HWchip2Value.TabIndex = 4
-        Me.HWchip2Value.Text = "hw_valu"
+        Me.HWchip2Value.Text = "HW:"
         '
         'FWLabel
         '
@@ -133,7 +133,7 @@ Partial Class MainForm
         Me.HWLabel.Name = "HWLabel"
         Me.HWLabel.Size = New System.Drawing.Size(62, 13)
         Me.HWLabel.TabIndex = 2
-        Me.HWLabel.Text = "HW Type:"
+        Me.HWLabel.Text = "FW:"
         '
         'BarDownloadProgress
         '
@@ -151,7 +151,7 @@ Partial Class MainForm
         Me.EraseLogTimeButton.Name = "EraseLogTimeButton"
         Me.EraseLogTimeButton.Size = New System.Drawing.Size(101, 23)
         Me.EraseLogTimeButton.TabIndex = 3
-        Me.EraseLogTimeButton.Text = "Set Date && Time"
+        Me.EraseLogTimeButton.Text = "Erase Log"
         Me.EraseLogTimeButton.UseVisualStyleBackColor = True
         AddHandler Me.EraseLogTimeButton.Click, AddressOf Me.EraseLogTimeButton_Click
         '
@@ -162,7 +162,7 @@ Partial Class MainForm
         Me.ReadLogButton.Name = "ReadLogButton"
         Me.ReadLogButton.Size = New System.Drawing.Size(101, 23)
         Me.ReadLogButton.TabIndex = 2
-        Me.ReadLogButton.Text = "Save && Clear Log"
+        Me.ReadLogButton.Text = "Save As"
         Me.ReadLogButton.UseVisualStyleBackColor = True
         AddHandler Me.ReadLogButton.Click, AddressOf Me.EraseLogButton_Click
         '
@@ -185,7 +185,7 @@ Partial Class MainForm
         Me.EraseLogButton.Name = "EraseLogButton"
         Me.EraseLogButton.Size = New System.Drawing.Size(101, 23)
         Me.EraseLogButton.TabIndex = 0
-        Me.EraseLogButton.Text = "Erase Log"
+        Me.EraseLogButton.Text = "Read Log"
         AddHandler Me.EraseLogButton.Click, AddressOf Me.OpenButton_Click
         '
         'SaveFileDialog1
@@ -218,7 +218,7 @@ Partial Class MainForm
         Me.SaveLogButton.Name = "SaveLogButton"
         Me.SaveLogButton.Size = New System.Drawing.Size(101, 23)
         Me.SaveLogButton.TabIndex = 3
-        Me.SaveLogButton.Text = "Save As"
+        Me.SaveLogButton.Text = "Set Date && Time"
         AddHandler Me.SaveLogButton.Click, AddressOf Me.ReadLogButton_Click
         '
         'FWValue
