@@ -50,13 +50,13 @@ Public Class MainFormTests
             "event 30.06.2026 10:00:00 1",
             "event 31.06.2026 10:00:00 2",
             "event 01.07.2026 09:15:00 99",
-            "event 01.07.2026 09:20:00 16")
+            "event 01.07.2026 17:20:00 16")
       Using form As MainForm = Shown()
          Click(form, "OpenButton")
          Click(form, "EraseLogButton")
          Dim lines() As String = LogLines(form)
          Assert.Matches("^\d\d\.\d\d\.\d{4} - \d\d:\d\d:\d\d FW: v2\.15, HW: v1\.03, SN: W3, event_latch_failed$", lines(0))
-         Assert.Equal({"01.07.2026 - 09:20:00 event_start_compressing", "01.07.2026 - 09:15:00 ", "<Unknown error (1)", "30.06.2026 - 10:00:00 event_wakeup", ""}, lines.Skip(1))
+         Assert.Equal({"01.07.2026 - 17:20:00 event_start_compressing", "01.07.2026 - 09:15:00 ", "<Unknown error (1)", "30.06.2026 - 10:00:00 event_wakeup", ""}, lines.Skip(1))
          Assert.True(Find(form, "ReadLogButton").Enabled)
       End Using
       Cable(Unit("W3e"))
@@ -69,7 +69,7 @@ Public Class MainFormTests
 
    <Fact>
    Public Sub SaveAsWritesTheLogAsShown()
-      Cable(Unit("W4"), "event 01.07.2026 09:20:00 16")
+      Cable(Unit("W4"), "event 01.07.2026 17:20:00 16")
       Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".txt")
       Using form As MainForm = Shown(), answers As New Dialogs()
          Click(form, "OpenButton")
@@ -83,7 +83,7 @@ Public Class MainFormTests
 
    <Fact>
    Public Sub EraseLogEmptiesTheUnitsLogOnlyAfterYes()
-      Cable(Unit("W5"), "event 01.07.2026 09:20:00 16")
+      Cable(Unit("W5"), "event 01.07.2026 17:20:00 16")
       Using form As MainForm = Shown()
          Click(form, "OpenButton")
          Click(form, "EraseLogButton")

@@ -106,8 +106,7 @@ Public Class MainForm
                     ' The cast does not check the value. For a code missing from EventCode,
                     ' GetName returns Nothing and the line shows only the timestamp.
                     Dim _evType As EventCode = CType(_evParam, EventCode)
-                    ' "hh" is the 12-hour hour with no AM/PM marker.
-                    _internalLog.Append(_evTime.ToString("dd.MM.yyyy - hh:mm:ss "))
+                    _internalLog.Append(_evTime.ToString("dd.MM.yyyy - HH:mm:ss "))
                     _internalLog.Append(System.Enum.GetName(GetType(EventCode), _evType))
                 Else
                     ' A failed read still adds a line with its index, so the line count matches
@@ -127,9 +126,9 @@ Public Class MainForm
             Next
             BarDownloadProgress.Value = 0
             If _latchfail Then
-                LogValue.Text = System.DateTime.Now.ToString("dd.MM.yyyy - hh:mm:ss ") & "FW: " & FWLabel.Text & ", HW: " & FWchip1Value.Text & ", SN: " & SnValue.Text & ", " & System.Enum.GetName(GetType(EventCode), EventCode.event_latch_failed) & System.Environment.NewLine & LogValue.Text
+                LogValue.Text = System.DateTime.Now.ToString("dd.MM.yyyy - HH:mm:ss ") & "FW: " & FWLabel.Text & ", HW: " & FWchip1Value.Text & ", SN: " & SnValue.Text & ", " & System.Enum.GetName(GetType(EventCode), EventCode.event_latch_failed) & System.Environment.NewLine & LogValue.Text
             Else
-                LogValue.Text = System.DateTime.Now.ToString("dd.MM.yyyy - hh:mm:ss ") & "FW: " & FWLabel.Text & ", HW: " & FWchip1Value.Text & ", SN: " & SnValue.Text & System.Environment.NewLine & LogValue.Text
+                LogValue.Text = System.DateTime.Now.ToString("dd.MM.yyyy - HH:mm:ss ") & "FW: " & FWLabel.Text & ", HW: " & FWchip1Value.Text & ", SN: " & SnValue.Text & System.Environment.NewLine & LogValue.Text
             End If
 
 
