@@ -76,10 +76,12 @@ Public Class DriverTests
 
    <Fact>
    Public Sub AFailedCommandAdvisesNoMatchOrNoResponse()
+      Dim time As Date, code As Integer
+      ' With no handler the failure is only the result.
+      Assert.False(Opened(Unit("L10a"), "debug 1500-87-SD").ReadEvent(0, time, code))
       Dim d As Driver = Opened(Unit("L10"), "debug 1500-87-SD")
       Dim advised As New List(Of String)
       AddHandler d.adviseDriverError, Sub(sender, message) advised.Add(message)
-      Dim time As Date, code As Integer
       Assert.False(d.ReadEvent(0, time, code))
       Assert.False(d.ReadEvent(0, time, code))
       Assert.Equal({Messages.NoMatchError, Messages.ResponseError}, advised)

@@ -606,7 +606,7 @@ Public Class Driver
          Else
             RaiseEvent adviseDriverError(Me, Messages.ResponseError)
          End If
-      ElseIf minBytes = maxBytes Then
+      ElseIf ret AndAlso minBytes = maxBytes Then
          ' use minbytes
          Dim i As Integer
          ' Fixed-length reply: exactly minBytes are copied from the matched row, so data must
@@ -614,7 +614,7 @@ Public Class Driver
          For i = 0 To minBytes - 1
             data(i) = mesg(i + j)
          Next
-      Else
+      ElseIf ret Then
          ' use numread
          Dim i As Integer
          ' Variable-length reply: numRead bytes are copied, so data must hold at least numRead.
