@@ -107,12 +107,12 @@ Public Class MainFormTests
    <Fact>
    Public Sub SetDateAndTimeSetsTheUnitsClock()
       Cable(Unit("W6"))
-      Dim console As New IO.StringWriter
+      Dim console As New IO.StringWriter, original As IO.TextWriter = System.Console.Out
       Using form As MainForm = Shown(), answers As New Dialogs()
          Click(form, "OpenButton")
          System.Console.SetOut(console)
          Click(form, "SaveLogButton")
-         System.Console.SetOut(New IO.StreamWriter(System.Console.OpenStandardOutput()) With {.AutoFlush = True})
+         System.Console.SetOut(original)
          Assert.Contains("CMU W6: clock set to " & Date.Now.ToString("dd.MM.yyyy"), console.ToString())
          Assert.Contains("Date & Time have been succesfully written.", answers.Texts)
       End Using
