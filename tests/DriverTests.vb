@@ -17,6 +17,15 @@ Public Class DriverTests
    End Sub
 
    <Fact>
+   Public Sub WatchInitBytesFindsTheStartUpBytesAfterLongerOutput()
+      Dim init As String = ChrW(27) & ChrW(27) & ChrW(6) & ChrW(27) & ChrW(27) & ChrW(21) & ChrW(27) & ChrW(27)
+      Dim d As Driver = Opened(Unit("L2"), "debug 1500-87-PH-SD", "debug 1480-65-PL-TF", "debug " & init)
+      Assert.True(d.WatchInitBytes())
+      ' Once the power-up bytes are read, two rows (30 bytes) come before the sequence.
+      Assert.True(d.WatchInitBytes())
+   End Sub
+
+   <Fact>
    Public Sub ReadEventTakesAnHourPast23AsMidnight()
       Dim d As Driver = Opened(Unit("L4"), "event 01.02.2026 25:10:00 3")
       Dim time As Date, code As Integer

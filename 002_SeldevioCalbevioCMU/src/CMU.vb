@@ -98,6 +98,7 @@ Public Class Driver
             Console.WriteLine("Init bytes available = " + m_FTDI.NumInBytes.ToString + " bytes")
          End If
          numRead = m_FTDI.ReadBytes(abin)
+         If numTotal + numRead > asin.Length Then ReDim Preserve asin(numTotal + numRead - 1)
          Dim x As Integer
          For x = 0 To numRead - 1  'convert bytes to characters and place in array
             asin(x + numTotal) = CChar(ChrW(abin(x)))
