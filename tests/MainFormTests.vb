@@ -53,6 +53,8 @@ Public Class MainFormTests
             "event 01.07.2026 17:20:00 16")
       Using form As MainForm = Shown()
          Click(form, "OpenButton")
+         ' An Open click that comes while the log downloads is not taken.
+         form.BeginInvoke(Sub() Click(form, "OpenButton"))
          Click(form, "EraseLogButton")
          Dim lines() As String = LogLines(form)
          Assert.Matches("^\d\d\.\d\d\.\d{4} - \d\d:\d\d:\d\d FW: v2\.15, HW: v1\.03, SN: W3, event_latch_failed$", lines(0))

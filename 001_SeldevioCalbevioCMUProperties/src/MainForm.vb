@@ -87,6 +87,9 @@ Public Class MainForm
         Dim _latchfail As Boolean
         LogValue.Clear()
         Cursor = Cursors.WaitCursor
+        ' No button is taken until the download ends.
+        Log.Enabled = False
+        OpenButton.Enabled = False
         _eventCount = mDriver.ReadNumEvents()
         _latchfail = mDriver.LatchFailed
         Dim _evTime As System.DateTime = System.DateTime.Now
@@ -120,8 +123,7 @@ Public Class MainForm
                 ' Step is 1 and Maximum is the event count, so the bar is full after the last
                 ' event.
                 BarDownloadProgress.PerformStep()
-                ' Repaints the bar and text during the download. Other buttons can also be clicked
-                ' and handled here.
+                ' Repaints the bar and text during the download.
                 Application.DoEvents()
             Next
             BarDownloadProgress.Value = 0
@@ -134,6 +136,8 @@ Public Class MainForm
 
         End If
         Cursor = Cursors.Default
+        Log.Enabled = True
+        OpenButton.Enabled = True
         ' Enabled after every read, including an empty log.
         ReadLogButton.Enabled = True
 
