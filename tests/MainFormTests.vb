@@ -10,7 +10,7 @@ Public Class MainFormTests
    Public Sub FirstRunTitlesTheWindowAndStartsTheSaveDialogInDocuments()
       Dim s As Object = Settings()
       s.CallUpgrade = True
-      s.DataPath = "/nowhere"
+      s.DataPath = ""
       s.Save()
       Using form As MainForm = Shown()
          Assert.Matches("^Cooler Monitoring Unit Event Log - Ver \d+\.\d+", form.Text)

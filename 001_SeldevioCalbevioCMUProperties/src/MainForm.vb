@@ -30,9 +30,9 @@ Public Class MainForm
         If mSettings.CallUpgrade Then
             mSettings.Upgrade()
             mSettings.CallUpgrade = False
-            ' This runs after Upgrade, so on that first run DataPath is set to the user's
-            ' Documents folder rather than any upgraded value.
-            mSettings.DataPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal)
+            ' This runs after Upgrade, so DataPath starts at the user's Documents folder only
+            ' when Upgrade brought no value.
+            If mSettings.DataPath = "" Then mSettings.DataPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal)
         End If
         SaveFileDialog1.InitialDirectory = mSettings.DataPath
     End Sub
@@ -74,6 +74,7 @@ Public Class MainForm
                 sw.Close()
                 System.Windows.Forms.MessageBox.Show("Save successfully completed !")
             End Using
+            SaveFileDialog1.InitialDirectory = IO.Path.GetDirectoryName(SaveFileDialog1.FileName)
         End If
     End Sub
     ''' <summary>
