@@ -23,9 +23,9 @@ Public Class MainFormTests
       Cable(Unit("W2"), "fw 2 15", "hw 1 3")
       Using form As MainForm = Shown()
          Click(form, "OpenButton")
-         ' The version row, left to right, and the log buttons' captions beside their handlers' jobs.
-         Assert.Equal({"FW:", "v2.15", "HW:", "v1.03"}, {"HWLabel", "FWLabel", "HWchip2Value", "FWchip1Value"}.Select(Function(n) Find(form, n).Text))
-         Assert.Equal({"Read Log", "Save As", "Erase Log", "Set Date && Time"}, {"EraseLogButton", "ReadLogButton", "EraseLogTimeButton", "SaveLogButton"}.Select(Function(n) Find(form, n).Text))
+         ' The version row, left to right, and each log button's caption.
+         Assert.Equal({"FW:", "v2.15", "HW:", "v1.03"}, {"FWLabel", "FWValue", "HWLabel", "HWValue"}.Select(Function(n) Find(form, n).Text))
+         Assert.Equal({"Read Log", "Save As", "Erase Log", "Set Date && Time"}, {"ReadLogButton", "SaveLogButton", "EraseLogButton", "SetDateTimeButton"}.Select(Function(n) Find(form, n).Text))
          Assert.Equal("W2", Find(form, "SnValue").Text)
          Assert.True(Find(form, "Log").Enabled)
       End Using
@@ -55,16 +55,16 @@ Public Class MainFormTests
          Click(form, "OpenButton")
          ' An Open click that comes while the log downloads is not taken.
          form.BeginInvoke(Sub() Click(form, "OpenButton"))
-         Click(form, "EraseLogButton")
+         Click(form, "ReadLogButton")
          Dim lines() As String = LogLines(form)
          Assert.Matches("^\d\d\.\d\d\.\d{4} - \d\d:\d\d:\d\d FW: v2\.15, HW: v1\.03, SN: W3, event_latch_failed$", lines(0))
          Assert.Equal({"01.07.2026 - 17:20:00 event_start_compressing", "01.07.2026 - 09:15:00 ", "<Unknown error (1)", "30.06.2026 - 10:00:00 event_wakeup", ""}, lines.Skip(1))
-         Assert.True(Find(form, "ReadLogButton").Enabled)
+         Assert.True(Find(form, "SaveLogButton").Enabled)
       End Using
       Cable(Unit("W3e"))
       Using form As MainForm = Shown()
          Click(form, "OpenButton")
-         Click(form, "EraseLogButton")
+         Click(form, "ReadLogButton")
          Assert.Equal("The log is empty.", Find(form, "LogValue").Text)
       End Using
    End Sub
@@ -75,9 +75,9 @@ Public Class MainFormTests
       Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".txt")
       Using form As MainForm = Shown(), answers As New Dialogs()
          Click(form, "OpenButton")
-         Click(form, "EraseLogButton")
-         SaveDialog(form).FileName = file
          Click(form, "ReadLogButton")
+         SaveDialog(form).FileName = file
+         Click(form, "SaveLogButton")
          Assert.Equal(Find(form, "LogValue").Text, IO.File.ReadAllText(file))
          Assert.Contains("Save successfully completed !", answers.Texts)
       End Using
@@ -88,20 +88,20 @@ Public Class MainFormTests
       Cable(Unit("W5"), "event 01.07.2026 17:20:00 16")
       Using form As MainForm = Shown()
          Click(form, "OpenButton")
-         Click(form, "EraseLogButton")
+         Click(form, "ReadLogButton")
          Dim shown As String = Find(form, "LogValue").Text
          Using answers As New Dialogs("No")
-            Click(form, "EraseLogTimeButton")
+            Click(form, "EraseLogButton")
          End Using
          Assert.Equal(shown, Find(form, "LogValue").Text)
-         Assert.True(Find(form, "ReadLogButton").Enabled)
+         Assert.True(Find(form, "SaveLogButton").Enabled)
          Using answers As New Dialogs("Yes")
-            Click(form, "EraseLogTimeButton")
+            Click(form, "EraseLogButton")
             Assert.Contains("Erase process successfully completed!", answers.Texts)
          End Using
          Assert.Equal("", Find(form, "LogValue").Text)
-         Assert.False(Find(form, "ReadLogButton").Enabled)
-         Click(form, "EraseLogButton")
+         Assert.False(Find(form, "SaveLogButton").Enabled)
+         Click(form, "ReadLogButton")
          Assert.Equal("The log is empty.", Find(form, "LogValue").Text)
       End Using
    End Sub
@@ -113,7 +113,7 @@ Public Class MainFormTests
       Using form As MainForm = Shown(), answers As New Dialogs()
          Click(form, "OpenButton")
          System.Console.SetOut(console)
-         Click(form, "SaveLogButton")
+         Click(form, "SetDateTimeButton")
          System.Console.SetOut(original)
          Assert.Contains("CMU W6: clock set to " & Date.Now.ToString("dd.MM.yyyy"), console.ToString())
          Assert.Contains("Date & Time have been succesfully written.", answers.Texts)

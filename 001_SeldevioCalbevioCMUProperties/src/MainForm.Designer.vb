@@ -5,22 +5,22 @@ Partial Class MainForm
     Private components As System.ComponentModel.IContainer
     Private CancelButton As System.Windows.Forms.Button
     Private LogProperties As System.Windows.Forms.GroupBox
-    Private FWchip1Value As System.Windows.Forms.Label
-    Private HWchip2Value As System.Windows.Forms.Label
-    Private FWLabel As System.Windows.Forms.Label
+    Private HWValue As System.Windows.Forms.Label
     Private HWLabel As System.Windows.Forms.Label
+    Private FWValue As System.Windows.Forms.Label
+    Private FWLabel As System.Windows.Forms.Label
     Private LogValue As System.Windows.Forms.TextBox
-    Private EraseLogButton As System.Windows.Forms.Button
     Private ReadLogButton As System.Windows.Forms.Button
+    Private SaveLogButton As System.Windows.Forms.Button
     Private SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
     Private Log As System.Windows.Forms.GroupBox
-    Private SaveLogButton As System.Windows.Forms.Button
-    Private EraseLogTimeButton As System.Windows.Forms.Button
+    Private SetDateTimeButton As System.Windows.Forms.Button
+    Private EraseLogButton As System.Windows.Forms.Button
     Private BarDownloadProgress As System.Windows.Forms.ProgressBar
     Private SnValue As System.Windows.Forms.Label
     Private SnLabel As System.Windows.Forms.Label
-    Private FWValue As System.Windows.Forms.Label
-    Private HWValue As System.Windows.Forms.Label
+    Private FWVersionLabel As System.Windows.Forms.Label
+    Private HWTypeLabel As System.Windows.Forms.Label
     Private OpenButton As System.Windows.Forms.Button
 #End Region
 
@@ -36,20 +36,20 @@ Partial Class MainForm
         Me.LogProperties = New System.Windows.Forms.GroupBox
         Me.SnValue = New System.Windows.Forms.Label
         Me.SnLabel = New System.Windows.Forms.Label
-        Me.FWchip1Value = New System.Windows.Forms.Label
-        Me.HWchip2Value = New System.Windows.Forms.Label
-        Me.FWLabel = New System.Windows.Forms.Label
+        Me.HWValue = New System.Windows.Forms.Label
         Me.HWLabel = New System.Windows.Forms.Label
+        Me.FWValue = New System.Windows.Forms.Label
+        Me.FWLabel = New System.Windows.Forms.Label
         Me.BarDownloadProgress = New System.Windows.Forms.ProgressBar
-        Me.EraseLogTimeButton = New System.Windows.Forms.Button
-        Me.ReadLogButton = New System.Windows.Forms.Button
-        Me.LogValue = New System.Windows.Forms.TextBox
         Me.EraseLogButton = New System.Windows.Forms.Button
+        Me.SaveLogButton = New System.Windows.Forms.Button
+        Me.LogValue = New System.Windows.Forms.TextBox
+        Me.ReadLogButton = New System.Windows.Forms.Button
         Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog
         Me.Log = New System.Windows.Forms.GroupBox
-        Me.SaveLogButton = New System.Windows.Forms.Button
-        Me.FWValue = New System.Windows.Forms.Label
-        Me.HWValue = New System.Windows.Forms.Label
+        Me.SetDateTimeButton = New System.Windows.Forms.Button
+        Me.FWVersionLabel = New System.Windows.Forms.Label
+        Me.HWTypeLabel = New System.Windows.Forms.Label
         Me.CancelButton = New System.Windows.Forms.Button
         Me.LogProperties.SuspendLayout()
         Me.Log.SuspendLayout()
@@ -63,16 +63,16 @@ Partial Class MainForm
         Me.OpenButton.TabIndex = 1
         Me.OpenButton.Text = "Open"
         Me.OpenButton.UseVisualStyleBackColor = True
-        AddHandler Me.OpenButton.Click, AddressOf Me.OpenButton_Click1
+        AddHandler Me.OpenButton.Click, AddressOf Me.OpenButton_Click
         '
         'LogProperties
         '
         Me.LogProperties.Controls.Add(Me.SnValue)
         Me.LogProperties.Controls.Add(Me.SnLabel)
-        Me.LogProperties.Controls.Add(Me.FWchip1Value)
-        Me.LogProperties.Controls.Add(Me.HWchip2Value)
-        Me.LogProperties.Controls.Add(Me.FWLabel)
+        Me.LogProperties.Controls.Add(Me.HWValue)
         Me.LogProperties.Controls.Add(Me.HWLabel)
+        Me.LogProperties.Controls.Add(Me.FWValue)
+        Me.LogProperties.Controls.Add(Me.FWLabel)
         Me.LogProperties.Controls.Add(Me.OpenButton)
         Me.LogProperties.Location = New System.Drawing.Point(12, 12)
         Me.LogProperties.Name = "LogProperties"
@@ -99,41 +99,41 @@ Partial Class MainForm
         Me.SnLabel.TabIndex = 6
         Me.SnLabel.Text = "Serial No.:"
         '
-        'FWchip1Value
+        'HWValue
         '
-        Me.FWchip1Value.AutoSize = True
-        Me.FWchip1Value.Location = New System.Drawing.Point(311, 24)
-        Me.FWchip1Value.Name = "FWchip1Value"
-        Me.FWchip1Value.Size = New System.Drawing.Size(28, 13)
-        Me.FWchip1Value.TabIndex = 5
-        Me.FWchip1Value.Text = "fw_2"
-        '
-        'HWchip2Value
-        '
-        Me.HWchip2Value.AutoSize = True
-        Me.HWchip2Value.Location = New System.Drawing.Point(243, 24)
-        Me.HWchip2Value.Name = "HWchip2Value"
-        Me.HWchip2Value.Size = New System.Drawing.Size(64, 13)
-        Me.HWchip2Value.TabIndex = 4
-        Me.HWchip2Value.Text = "HW:"
-        '
-        'FWLabel
-        '
-        Me.FWLabel.AutoSize = True
-        Me.FWLabel.Location = New System.Drawing.Point(169, 24)
-        Me.FWLabel.Name = "FWLabel"
-        Me.FWLabel.Size = New System.Drawing.Size(28, 13)
-        Me.FWLabel.TabIndex = 3
-        Me.FWLabel.Text = "FW:"
+        Me.HWValue.AutoSize = True
+        Me.HWValue.Location = New System.Drawing.Point(311, 24)
+        Me.HWValue.Name = "HWValue"
+        Me.HWValue.Size = New System.Drawing.Size(28, 13)
+        Me.HWValue.TabIndex = 5
+        Me.HWValue.Text = "fw_2"
         '
         'HWLabel
         '
         Me.HWLabel.AutoSize = True
-        Me.HWLabel.Location = New System.Drawing.Point(101, 24)
+        Me.HWLabel.Location = New System.Drawing.Point(243, 24)
         Me.HWLabel.Name = "HWLabel"
-        Me.HWLabel.Size = New System.Drawing.Size(62, 13)
-        Me.HWLabel.TabIndex = 2
-        Me.HWLabel.Text = "FW:"
+        Me.HWLabel.Size = New System.Drawing.Size(64, 13)
+        Me.HWLabel.TabIndex = 4
+        Me.HWLabel.Text = "HW:"
+        '
+        'FWValue
+        '
+        Me.FWValue.AutoSize = True
+        Me.FWValue.Location = New System.Drawing.Point(169, 24)
+        Me.FWValue.Name = "FWValue"
+        Me.FWValue.Size = New System.Drawing.Size(28, 13)
+        Me.FWValue.TabIndex = 3
+        Me.FWValue.Text = "FW:"
+        '
+        'FWLabel
+        '
+        Me.FWLabel.AutoSize = True
+        Me.FWLabel.Location = New System.Drawing.Point(101, 24)
+        Me.FWLabel.Name = "FWLabel"
+        Me.FWLabel.Size = New System.Drawing.Size(62, 13)
+        Me.FWLabel.TabIndex = 2
+        Me.FWLabel.Text = "FW:"
         '
         'BarDownloadProgress
         '
@@ -145,26 +145,26 @@ Partial Class MainForm
         Me.BarDownloadProgress.Step = 1
         Me.BarDownloadProgress.TabIndex = 4
         '
-        'EraseLogTimeButton
+        'EraseLogButton
         '
-        Me.EraseLogTimeButton.Location = New System.Drawing.Point(223, 24)
-        Me.EraseLogTimeButton.Name = "EraseLogTimeButton"
-        Me.EraseLogTimeButton.Size = New System.Drawing.Size(101, 23)
-        Me.EraseLogTimeButton.TabIndex = 3
-        Me.EraseLogTimeButton.Text = "Erase Log"
-        Me.EraseLogTimeButton.UseVisualStyleBackColor = True
-        AddHandler Me.EraseLogTimeButton.Click, AddressOf Me.EraseLogTimeButton_Click
+        Me.EraseLogButton.Location = New System.Drawing.Point(223, 24)
+        Me.EraseLogButton.Name = "EraseLogButton"
+        Me.EraseLogButton.Size = New System.Drawing.Size(101, 23)
+        Me.EraseLogButton.TabIndex = 3
+        Me.EraseLogButton.Text = "Erase Log"
+        Me.EraseLogButton.UseVisualStyleBackColor = True
+        AddHandler Me.EraseLogButton.Click, AddressOf Me.EraseLogButton_Click
         '
-        'ReadLogButton
+        'SaveLogButton
         '
-        Me.ReadLogButton.Enabled = False
-        Me.ReadLogButton.Location = New System.Drawing.Point(115, 24)
-        Me.ReadLogButton.Name = "ReadLogButton"
-        Me.ReadLogButton.Size = New System.Drawing.Size(101, 23)
-        Me.ReadLogButton.TabIndex = 2
-        Me.ReadLogButton.Text = "Save As"
-        Me.ReadLogButton.UseVisualStyleBackColor = True
-        AddHandler Me.ReadLogButton.Click, AddressOf Me.EraseLogButton_Click
+        Me.SaveLogButton.Enabled = False
+        Me.SaveLogButton.Location = New System.Drawing.Point(115, 24)
+        Me.SaveLogButton.Name = "SaveLogButton"
+        Me.SaveLogButton.Size = New System.Drawing.Size(101, 23)
+        Me.SaveLogButton.TabIndex = 2
+        Me.SaveLogButton.Text = "Save As"
+        Me.SaveLogButton.UseVisualStyleBackColor = True
+        AddHandler Me.SaveLogButton.Click, AddressOf Me.SaveLogButton_Click
         '
         'LogValue
         '
@@ -179,14 +179,14 @@ Partial Class MainForm
         Me.LogValue.Size = New System.Drawing.Size(541, 267)
         Me.LogValue.TabIndex = 1
         '
-        'EraseLogButton
+        'ReadLogButton
         '
-        Me.EraseLogButton.Location = New System.Drawing.Point(8, 24)
-        Me.EraseLogButton.Name = "EraseLogButton"
-        Me.EraseLogButton.Size = New System.Drawing.Size(101, 23)
-        Me.EraseLogButton.TabIndex = 0
-        Me.EraseLogButton.Text = "Read Log"
-        AddHandler Me.EraseLogButton.Click, AddressOf Me.OpenButton_Click
+        Me.ReadLogButton.Location = New System.Drawing.Point(8, 24)
+        Me.ReadLogButton.Name = "ReadLogButton"
+        Me.ReadLogButton.Size = New System.Drawing.Size(101, 23)
+        Me.ReadLogButton.TabIndex = 0
+        Me.ReadLogButton.Text = "Read Log"
+        AddHandler Me.ReadLogButton.Click, AddressOf Me.ReadLogButton_Click
         '
         'SaveFileDialog1
         '
@@ -199,11 +199,11 @@ Partial Class MainForm
         Me.Log.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
                     Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.Log.Controls.Add(Me.LogValue)
-        Me.Log.Controls.Add(Me.SaveLogButton)
+        Me.Log.Controls.Add(Me.SetDateTimeButton)
         Me.Log.Controls.Add(Me.BarDownloadProgress)
-        Me.Log.Controls.Add(Me.EraseLogTimeButton)
         Me.Log.Controls.Add(Me.EraseLogButton)
         Me.Log.Controls.Add(Me.ReadLogButton)
+        Me.Log.Controls.Add(Me.SaveLogButton)
         Me.Log.Enabled = False
         Me.Log.Location = New System.Drawing.Point(12, 71)
         Me.Log.Name = "Log"
@@ -212,32 +212,32 @@ Partial Class MainForm
         Me.Log.TabStop = False
         Me.Log.Text = "Log"
         '
-        'SaveLogButton
+        'SetDateTimeButton
         '
-        Me.SaveLogButton.Location = New System.Drawing.Point(444, 19)
-        Me.SaveLogButton.Name = "SaveLogButton"
-        Me.SaveLogButton.Size = New System.Drawing.Size(101, 23)
-        Me.SaveLogButton.TabIndex = 3
-        Me.SaveLogButton.Text = "Set Date && Time"
-        AddHandler Me.SaveLogButton.Click, AddressOf Me.ReadLogButton_Click
+        Me.SetDateTimeButton.Location = New System.Drawing.Point(444, 19)
+        Me.SetDateTimeButton.Name = "SetDateTimeButton"
+        Me.SetDateTimeButton.Size = New System.Drawing.Size(101, 23)
+        Me.SetDateTimeButton.TabIndex = 3
+        Me.SetDateTimeButton.Text = "Set Date && Time"
+        AddHandler Me.SetDateTimeButton.Click, AddressOf Me.SetDateTimeButton_Click
         '
-        'FWValue
+        'FWVersionLabel
         '
-        Me.FWValue.AutoSize = True
-        Me.FWValue.Location = New System.Drawing.Point(28, 68)
-        Me.FWValue.Name = "FWValue"
-        Me.FWValue.Size = New System.Drawing.Size(72, 13)
-        Me.FWValue.TabIndex = 1
-        Me.FWValue.Text = "FW Version:"
+        Me.FWVersionLabel.AutoSize = True
+        Me.FWVersionLabel.Location = New System.Drawing.Point(28, 68)
+        Me.FWVersionLabel.Name = "FWVersionLabel"
+        Me.FWVersionLabel.Size = New System.Drawing.Size(72, 13)
+        Me.FWVersionLabel.TabIndex = 1
+        Me.FWVersionLabel.Text = "FW Version:"
         '
-        'HWValue
+        'HWTypeLabel
         '
-        Me.HWValue.AutoSize = True
-        Me.HWValue.Location = New System.Drawing.Point(106, 68)
-        Me.HWValue.Name = "HWValue"
-        Me.HWValue.Size = New System.Drawing.Size(53, 13)
-        Me.HWValue.TabIndex = 2
-        Me.HWValue.Text = "HW Type"
+        Me.HWTypeLabel.AutoSize = True
+        Me.HWTypeLabel.Location = New System.Drawing.Point(106, 68)
+        Me.HWTypeLabel.Name = "HWTypeLabel"
+        Me.HWTypeLabel.Size = New System.Drawing.Size(53, 13)
+        Me.HWTypeLabel.TabIndex = 2
+        Me.HWTypeLabel.Text = "HW Type"
         '
         'CancelButton
         '
@@ -248,7 +248,7 @@ Partial Class MainForm
         Me.CancelButton.Text = "Cancel"
         Me.CancelButton.UseVisualStyleBackColor = True
         '
-        'Form1
+        'MainForm
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
@@ -257,10 +257,10 @@ Partial Class MainForm
         Me.Controls.Add(Me.LogProperties)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
-        Me.Name = "Form1"
+        Me.Name = "MainForm"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "Cooler Monitoring Unit Event Log"
-        AddHandler Me.FormClosing, AddressOf Me.Form1_FormClosing
+        AddHandler Me.FormClosing, AddressOf Me.MainForm_FormClosing
         Me.LogProperties.ResumeLayout(False)
         Me.LogProperties.PerformLayout()
         Me.Log.ResumeLayout(False)

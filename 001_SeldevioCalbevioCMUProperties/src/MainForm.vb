@@ -38,14 +38,14 @@ Public Class MainForm
     End Sub
     ''' <summary>
     ''' Erases the unit's log only after a Yes answer. On success the text box is cleared and
-    ''' ReadLogButton stays disabled until a later log read finishes.
+    ''' SaveLogButton stays disabled until a later log read finishes.
     ''' </summary>
-    Private Sub EraseLogTimeButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub EraseLogButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If (System.Windows.Forms.MessageBox.Show("Do you want to erase log?", "WARNING", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Hand) = DialogResult.Yes) Then
             If (mDriver.ClearEvents() = True) Then
                 System.Windows.Forms.MessageBox.Show("Erase process successfully completed!")
                 LogValue.Clear()
-                ReadLogButton.Enabled = False
+                SaveLogButton.Enabled = False
             Else
                 System.Windows.Forms.MessageBox.Show("Missbehaviour occured. The log have not been erased. Please check device connection and try again.")
             End If
@@ -55,7 +55,7 @@ Public Class MainForm
     ''' Sends the PC's current date and time to the unit. The result is reported only by a message
     ''' box.
     ''' </summary>
-    Private Sub ReadLogButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub SetDateTimeButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If (mDriver.WriteDateTimeNow() = True) Then
             System.Windows.Forms.MessageBox.Show("Date & Time have been succesfully written.")
         Else
@@ -66,7 +66,7 @@ Public Class MainForm
     ''' Writes the text box content exactly as shown. CreateText replaces any existing file of that
     ''' name.
     ''' </summary>
-    Private Sub EraseLogButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub SaveLogButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If (SaveFileDialog1.ShowDialog() = DialogResult.OK) Then
 
             Using sw As IO.StreamWriter = IO.File.CreateText(SaveFileDialog1.FileName)
@@ -82,7 +82,7 @@ Public Class MainForm
     ''' prepended last and becomes the first line. LatchFailed is read right after the event count,
     ''' before any event is fetched.
     ''' </summary>
-    Private Sub OpenButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ReadLogButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim _internalLog As New StringBuilder
         Dim _eventCount As Integer
         Dim _latchfail As Boolean
@@ -129,9 +129,9 @@ Public Class MainForm
             Next
             BarDownloadProgress.Value = 0
             If _latchfail Then
-                LogValue.Text = System.DateTime.Now.ToString("dd.MM.yyyy - HH:mm:ss ") & "FW: " & FWLabel.Text & ", HW: " & FWchip1Value.Text & ", SN: " & SnValue.Text & ", " & System.Enum.GetName(GetType(EventCode), EventCode.event_latch_failed) & System.Environment.NewLine & LogValue.Text
+                LogValue.Text = System.DateTime.Now.ToString("dd.MM.yyyy - HH:mm:ss ") & "FW: " & FWValue.Text & ", HW: " & HWValue.Text & ", SN: " & SnValue.Text & ", " & System.Enum.GetName(GetType(EventCode), EventCode.event_latch_failed) & System.Environment.NewLine & LogValue.Text
             Else
-                LogValue.Text = System.DateTime.Now.ToString("dd.MM.yyyy - HH:mm:ss ") & "FW: " & FWLabel.Text & ", HW: " & FWchip1Value.Text & ", SN: " & SnValue.Text & System.Environment.NewLine & LogValue.Text
+                LogValue.Text = System.DateTime.Now.ToString("dd.MM.yyyy - HH:mm:ss ") & "FW: " & FWValue.Text & ", HW: " & HWValue.Text & ", SN: " & SnValue.Text & System.Environment.NewLine & LogValue.Text
             End If
 
 
@@ -140,16 +140,16 @@ Public Class MainForm
         Log.Enabled = True
         OpenButton.Enabled = True
         ' Enabled after every read, including an empty log.
-        ReadLogButton.Enabled = True
+        SaveLogButton.Enabled = True
 
     End Sub
-    Private Sub OpenButton_Click1(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub OpenButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Log.Enabled = False
-        ReadLogButton.Enabled = False
+        SaveLogButton.Enabled = False
         LogValue.Clear()
         Cursor = Cursors.WaitCursor
-        FWLabel.Text = "-"
-        FWchip1Value.Text = "-"
+        FWValue.Text = "-"
+        HWValue.Text = "-"
         SnValue.Text = "-"
         ' Paints the "-" placeholders before the blocking driver calls.
         Application.DoEvents()
@@ -163,8 +163,8 @@ Public Class MainForm
                 _fw = _fw / 100.0F
                 Dim _hw As Single = mHardwareVersion
                 _hw = _hw / 100.0F
-                FWLabel.Text = _fw.ToString("\v0.00")
-                FWchip1Value.Text = _hw.ToString("\v0.00")
+                FWValue.Text = _fw.ToString("\v0.00")
+                HWValue.Text = _hw.ToString("\v0.00")
                 SnValue.Text = mDriver.UsbSerialNumber
 
                 Log.Enabled = True
@@ -177,7 +177,7 @@ Public Class MainForm
 
 #End Region
 #Region " Watch Process "
-    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
         CloseIfOpened()
         mSettings.DataPath = SaveFileDialog1.InitialDirectory
         mSettings.Save()
