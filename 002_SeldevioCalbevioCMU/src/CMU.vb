@@ -35,8 +35,8 @@ Public Class Driver
    Private m_debugPressure As Integer
    Private m_debugPressureStatus As Integer
    Private m_debugSpeedStatus As Integer
-   Private m_NSList As New ArrayList(1)            ' Serial numbers of connected CMU(s)
-   Private m_HostName As String = ""               ' Serial number of the open CMU
+   Private m_ConnectedSNList As New ArrayList(1)   ' Serial numbers of connected CMU(s)
+   Private m_UsbSerialNumber As String = ""        ' Serial number of the open CMU
    Public Sub New()
       m_FTDI = New FTDI232Driver
    End Sub
@@ -50,13 +50,13 @@ Public Class Driver
    ''' short-circuit, so every setup step runs even after one fails.
    ''' </summary>
    Public Function Open(ByVal devNum As UInt32) As Boolean
-      If devNum >= m_NSList.Count Then
+      If devNum >= m_ConnectedSNList.Count Then
          ThrowException()
       End If
-      m_HostName = CStr(m_NSList(CInt(devNum)))
-      m_SNList.Add(m_HostName)
+      m_UsbSerialNumber = CStr(m_ConnectedSNList(CInt(devNum)))
+      m_OpenedSNList.Add(m_UsbSerialNumber)
       Dim bSuccess As Boolean = False
-      bSuccess = m_FTDI.Open(m_HostName, FTDI232Driver.DEVICE_INFO.SERIAL_NUMBER)
+      bSuccess = m_FTDI.Open(m_UsbSerialNumber, FTDI232Driver.DEVICE_INFO.SERIAL_NUMBER)
       bSuccess = bSuccess And (m_FTDI.SetBaudRate(FTDI232Driver.BAUD_RATE.VAL_57600))
       bSuccess = bSuccess And (m_FTDI.SetDataCharacteristics(FTDI232Driver.WORD_LENGTH.VAL_8, FTDI232Driver.STOP_BITS.VAL_0, FTDI232Driver.PARITY.VAL_0))
       bSuccess = bSuccess And (m_FTDI.RS232Power(True))
@@ -64,15 +64,15 @@ Public Class Driver
       Return bSuccess
    End Function
    Public Sub Close()
-      ' An empty m_HostName means this instance has nothing open, so Close may run more than
+      ' An empty m_UsbSerialNumber means this instance has nothing open, so Close may run more than
       ' once, including from Finalize.
-      If m_HostName <> "" Then
+      If m_UsbSerialNumber <> "" Then
          If m_FTDI.IsOpen Then
             ' close down the USB link
             m_FTDI.Close()
          End If
-         m_SNList.Remove(m_HostName)
-         m_HostName = ""
+         m_OpenedSNList.Remove(m_UsbSerialNumber)
+         m_UsbSerialNumber = ""
       End If
    End Sub
    Public Function WatchInitBytes() As Boolean
@@ -324,9 +324,9 @@ Public Class Driver
          ' The list is rebuilt on every read, so Open indexes refer to the latest read. Any
          ' exception during enumeration gives 0.
          Try
-            m_NSList.Clear()
+            m_ConnectedSNList.Clear()
             CMUEnumerator()
-            Return CUInt(m_NSList.Count)
+            Return CUInt(m_ConnectedSNList.Count)
          Catch
             Return 0
          End Try
@@ -334,7 +334,7 @@ Public Class Driver
    End Property
    Public ReadOnly Property UsbSerialNumber() As String
       Get
-         Return m_HostName
+         Return m_UsbSerialNumber
       End Get
    End Property
    Public Sub ClearDebugString()
@@ -452,16 +452,16 @@ Public Class Driver
    End Function
 
    Private Function CMUSN(ByVal devNum As UInt32) As String
-      If devNum >= m_NSList.Count Then
+      If devNum >= m_ConnectedSNList.Count Then
          ThrowException()
       End If
-      Return CStr(m_NSList(CInt(devNum)))
+      Return CStr(m_ConnectedSNList(CInt(devNum)))
    End Function
    ''' <summary>
    ''' This list is shared by all Driver instances, so a unit opened by one instance is left out
    ''' of every instance's enumeration.
    ''' </summary>
-   Private Shared m_SNList As New ArrayList(1)      ' Serial numbers of CMU(s) opened by this application
+   Private Shared m_OpenedSNList As New ArrayList(1) ' Serial numbers of CMU(s) opened by this application
    ''' <summary>
    ''' The frame is HEADER, then the command code, then vals if given. Nothing is sent and False
    ''' is returned when the link is closed.
@@ -499,7 +499,7 @@ Public Class Driver
       Throw New Exception(Messages.InvalidDeviceMessage)
    End Sub
    ''' <summary>
-   ''' This appends to m_NSList without clearing it, and it always returns True.
+   ''' This appends to m_ConnectedSNList without clearing it, and it always returns True.
    ''' </summary>
    Private Function CMUEnumerator() As Boolean
       Dim ftStatus As FTDI232Driver.FT_STATUS = CType(&H11, FTDI232Driver.FT_STATUS)
@@ -514,8 +514,8 @@ Public Class Driver
                ' Only devices whose description equals Messages.ExpectedDescription are listed.
                If ftStatus = FTDI232Driver.FT_STATUS.OK AndAlso s = Messages.ExpectedDescription Then
                   ftStatus = FTDI232Driver.DeviceInfo(CUInt(i), s, FTDI232Driver.DEVICE_INFO.SERIAL_NUMBER)
-                  If ftStatus = FTDI232Driver.FT_STATUS.OK AndAlso Not m_SNList.Contains(s) Then
-                     m_NSList.Add(s)
+                  If ftStatus = FTDI232Driver.FT_STATUS.OK AndAlso Not m_OpenedSNList.Contains(s) Then
+                     m_ConnectedSNList.Add(s)
                   End If
                End If
             Next
