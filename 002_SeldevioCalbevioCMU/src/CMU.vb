@@ -83,8 +83,7 @@ Public Class Driver
       Dim numTotal As UInt32 = 0
       Dim start_time As Date = Date.Now
       Dim bInitSuccess As Boolean
-      ' 27 matches HEADER and 6 matches ACK.
-      Dim sInit As String = ChrW(27) & ChrW(27) & ChrW(6) & ChrW(27) & ChrW(27) & ChrW(21) & ChrW(27) & ChrW(27)
+      Dim sInit As String = ChrW(HEADER) & ChrW(HEADER) & ChrW(ACK) & ChrW(HEADER) & ChrW(HEADER) & ChrW(21) & ChrW(HEADER) & ChrW(HEADER)
       bInitSuccess = False
       ' Input is polled every 100 ms for up to 15 s. Reads build up in asin, so the sequence
       ' may span several reads.
@@ -101,7 +100,7 @@ Public Class Driver
          If numTotal + numRead > asin.Length Then ReDim Preserve asin(numTotal + numRead - 1)
          Dim x As Integer
          For x = 0 To numRead - 1  'convert bytes to characters and place in array
-            asin(x + numTotal) = CChar(ChrW(abin(x)))
+            asin(x + numTotal) = ChrW(abin(x))
          Next
          numTotal = numTotal + numRead
          Dim s As String
@@ -127,7 +126,7 @@ Public Class Driver
       bSuccess = ReadModifyWriteCMU(3, 3, CommandCode.CMD_SET_OUTPUT, bin, payload, READ_TIMEOUT)
       If bSuccess Then
          ' The third reply byte must be ACK (6) for success.
-         bSuccess = (bin(2) = 6)
+         bSuccess = (bin(2) = ACK)
       End If
 
       Return bSuccess
@@ -290,7 +289,7 @@ Public Class Driver
       Dim bSuccess As Boolean = True
       bSuccess = ReadModifyWriteCMU(3, 3, CommandCode.CMD_CLEAR_EVENTS, bin, Nothing, READ_TIMEOUT)
       If bSuccess Then
-         bSuccess = (bin(2) = 6)
+         bSuccess = (bin(2) = ACK)
       End If
       Return bSuccess
    End Function
@@ -306,7 +305,7 @@ Public Class Driver
    End Property
    Public ReadOnly Property DebugPressureStatus() As Integer
       Get
-         Return CInt(m_debugPressureStatus)
+         Return m_debugPressureStatus
       End Get
    End Property
    Public ReadOnly Property DebugSpeedStatus() As Integer
@@ -374,7 +373,7 @@ Public Class Driver
          Console.WriteLine("Read " + m_FTDI.NumInBytes.ToString + " bytes")
          Dim j As Integer
          For j = 0 To count - 1
-            m_debugString += CStr(ChrW(data(j)))
+            m_debugString += ChrW(data(j))
          Next
          If m_debugString.Contains(ChrW(13) + ChrW(10)) Then
             m_debugString = m_debugString.Replace(ChrW(13) + ChrW(10), "")
@@ -426,7 +425,7 @@ Public Class Driver
       Dim bSuccess As Boolean = False
       bSuccess = ReadModifyWriteCMU(3, 3, CommandCode.CMD_RTCC_CAL_ON, bin, Nothing, READ_TIMEOUT)
       If bSuccess Then
-         bSuccess = (bin(2) = 6)
+         bSuccess = (bin(2) = ACK)
       End If
       Return bSuccess
    End Function
@@ -435,7 +434,7 @@ Public Class Driver
       Dim bSuccess As Boolean = False
       bSuccess = ReadModifyWriteCMU(3, 3, CommandCode.CMD_RTCC_CAL_OFF, bin, Nothing, READ_TIMEOUT)
       If bSuccess Then
-         bSuccess = (bin(2) = 6)
+         bSuccess = (bin(2) = ACK)
       End If
       Return bSuccess
    End Function
@@ -483,7 +482,7 @@ Public Class Driver
             mesg(0) = HEADER
             mesg(1) = CByte(cmd)
          End If
-         Console.WriteLine(Messages.LogPrefix & m_FTDI.NumInBytes.ToString & Messages.LogInfix & [Enum].GetName(GetType(CommandCode), cmd).ToString)
+         Console.WriteLine(Messages.LogPrefix & m_FTDI.NumInBytes.ToString & Messages.LogInfix & [Enum].GetName(GetType(CommandCode), cmd))
          success = m_FTDI.WriteBytes(mesg)
       End If
       Return success
@@ -502,7 +501,7 @@ Public Class Driver
    ''' This appends to m_ConnectedSNList without clearing it, and it always returns True.
    ''' </summary>
    Private Function CMUEnumerator() As Boolean
-      Dim ftStatus As FTDI232Driver.FT_STATUS = CType(&H11, FTDI232Driver.FT_STATUS)
+      Dim ftStatus As FTDI232Driver.FT_STATUS
       Dim Flags As UInt32
       ftStatus = FTDI232Driver.NumberOfDevices(Flags)
       Dim s As String = Nothing
