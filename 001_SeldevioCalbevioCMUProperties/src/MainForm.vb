@@ -159,12 +159,8 @@ Public Class MainForm
                 mHardwareVersion = mDriver.ReadHWVersion()
                 ' Versions come as hundredths: 123 becomes 1.23, and "\v0.00" shows it as "v1.23",
                 ' where \v is a literal v.
-                Dim _fw As Single = mFirmwareVersion
-                _fw = _fw / 100.0F
-                Dim _hw As Single = mHardwareVersion
-                _hw = _hw / 100.0F
-                FWValue.Text = _fw.ToString("\v0.00")
-                HWValue.Text = _hw.ToString("\v0.00")
+                FWValue.Text = (mFirmwareVersion / 100.0F).ToString("\v0.00")
+                HWValue.Text = (mHardwareVersion / 100.0F).ToString("\v0.00")
                 SnValue.Text = mDriver.UsbSerialNumber
 
                 Log.Enabled = True
